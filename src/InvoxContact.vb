@@ -228,8 +228,8 @@ Public Class InvoxContact
                                 BaseDatos.Now.ToString("yyyyMMddHHmm") & "," & _
                                 MiCom.MiContratoId.ToString & "," & _
                                 ValorNumericoSQL(IdConfiguracion) & "," & _
-                                IIf(cUtilCadena.IsNull(Tipo), "NULL", ValorNumericoSQL(Tipo)) & "," & _
-                                IIf(cUtilCadena.IsNull(IdAsociado), "NULL", ValorNumericoSQL(IdAsociado)) & "," & _
+                                If(cUtilCadena.IsNull(Tipo), "NULL", ValorNumericoSQL(Tipo)) & "," & _
+                                If(cUtilCadena.IsNull(IdAsociado), "NULL", ValorNumericoSQL(IdAsociado)) & "," & _
                                 IIf(cUtilCadena.IsNull(Contact_Phone), "NULL", _Comunes.cUtilCadena.SQL(Contact_Phone, True, 20)) & "," & _
                                 IIf(cUtilCadena.IsNull(Contact_Id), "NULL", _Comunes.cUtilCadena.SQL(Contact_Id, True, 20)) & "," & _
                                 IIf(cUtilCadena.IsNull(Contact_Priority), "NULL", Contact_Priority) & "," & _
@@ -237,7 +237,7 @@ Public Class InvoxContact
                                 IIf(cUtilCadena.IsNull(Contact_ToDate), "NULL", _Comunes.cUtilCadena.SQL(Contact_ToDate, True, 19)) & "," & _
                                 IIf(cUtilCadena.IsNull(Contact_ScheduleDate), "NULL", _Comunes.cUtilCadena.SQL(Contact_ScheduleDate, True, 19)) & "," & _
                                 IIf(cUtilCadena.IsNull(Contact_ScheduleSameAgent), "NULL", Contact_ScheduleSameAgent) & "," & _
-                                IIf(cUtilCadena.IsNull(Contact_ServicioAutomarcacion), "NULL", ValorNumericoSQL(Contact_ServicioAutomarcacion)) & "," & _
+                                If(cUtilCadena.IsNull(Contact_ServicioAutomarcacion), "NULL", ValorNumericoSQL(Contact_ServicioAutomarcacion)) & "," & _
                                 IIf(cUtilCadena.IsNull(Contact_IdAgente), "NULL", _Comunes.cUtilCadena.SQL(Contact_IdAgente, True, 50)) & "," & _
                                 IIf(Contact_Response_Status, "1", "0") & "," & _
                                 IIf(cUtilCadena.IsNull(Contact_Response), "NULL", _Comunes.cUtilCadena.SQL(Contact_Response, True, 500)) & "," & _

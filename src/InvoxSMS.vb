@@ -257,8 +257,8 @@ Public Class InvoxSMS
                     BaseDatos.Now.ToString("yyyyMMddHHmm") & "," & _
                     MiCom.MiContratoId.ToString & "," & _
                     ValorNumericoSQL(IdConfiguracion) & "," & _
-                    IIf(cUtilCadena.IsNull(Tipo), "NULL", ValorNumericoSQL(Tipo)) & "," & _
-                    IIf(cUtilCadena.IsNull(IdAsociado), "NULL", ValorNumericoSQL(IdAsociado)) & "," & _
+                    If(cUtilCadena.IsNull(Tipo), "NULL", ValorNumericoSQL(Tipo)) & "," & _
+                    If(cUtilCadena.IsNull(IdAsociado), "NULL", ValorNumericoSQL(IdAsociado)) & "," & _
                     _Comunes.cUtilCadena.SQL(sms_Phone, True, 20) & "," & _
                     _Comunes.cUtilCadena.SQL(sms_From, True, 100) & "," & _
                     _Comunes.cUtilCadena.SQL(sms_Message, True, Config_MaxLengthSMS) & "," & _
