@@ -5,7 +5,7 @@ cd "$(dirname "$0")"
 export INVOX_BD="${INVOX_BD:-Server=localhost;Database=invox;User ID=invox;Password=invox}"
 usuario=$(sed -n 's/.*User ID=\([^;]*\).*/\1/p' <<<"$INVOX_BD")
 clave=$(sed -n 's/.*Password=\([^;]*\).*/\1/p' <<<"$INVOX_BD")
-if ! command -v mariadbd >/dev/null; then
+if ! dpkg -s mariadb-server >/dev/null 2>&1; then
   apt-get update -qq
   DEBIAN_FRONTEND=noninteractive apt-get install -y -qq mariadb-server >/dev/null
 fi
