@@ -92,12 +92,12 @@ Public Class InvoxContact
             PostData =
                 "type=post&function=addListDetail&" & _
                 "ServiceID=" & Contact_ServicioAutomarcacion & _
-                "&Phone=" & Contact_Phone & _
+                "&Phone=" & System.Net.WebUtility.UrlEncode(Contact_Phone) & _
                 "&LicenseKey=" & Config_claveLicenciaLlamada & _
-                IIf(cUtilCadena.IsNull(Contact_Id), String.Empty, "&ContactID=" & Contact_Id) & _
+                IIf(cUtilCadena.IsNull(Contact_Id), String.Empty, "&ContactID=" & System.Net.WebUtility.UrlEncode(Contact_Id)) & _
                 IIf(cUtilCadena.IsNull(Contact_FromDate), String.Empty, "&FromDate=" & Contact_FromDate) & _
                 IIf(cUtilCadena.IsNull(Contact_ToDate), String.Empty, "&ToDate=" & Contact_ToDate) & _
-                IIf(cUtilCadena.IsNull(Contact_IdAgente), String.Empty, "&AgentID=" & Contact_IdAgente) & _
+                IIf(cUtilCadena.IsNull(Contact_IdAgente), String.Empty, "&AgentID=" & System.Net.WebUtility.UrlEncode(Contact_IdAgente)) & _
                 IIf(cUtilCadena.IsNull(Contact_ScheduleDate), String.Empty, "&ScheduleDate=" & Contact_ScheduleDate) &
                 IIf(cUtilCadena.IsNull(Contact_ScheduleSameAgent), String.Empty, "&ScheduleSameAgent=" & Contact_ScheduleSameAgent)
 
@@ -122,6 +122,8 @@ Public Class InvoxContact
         If Not CargarConfiguracion(sError) Then
             Return Invox_TrataError(Me, "Contact_Enviar - Error al cargar configuración " & sError)
         End If
+
+        Dim oResponse As System.Net.WebResponse = Nothing
 
         Try
 
@@ -156,7 +158,7 @@ Public Class InvoxContact
             oDataStream.Close()
 
             ' Llama GetResponse y devuelve un WebResponse. Empleado para enviar una solicitud.
-            Dim oResponse As System.Net.WebResponse = oRequest.GetResponse()
+            oResponse = oRequest.GetResponse()
 
             'Obteniendo acceso al flujo de datos de la respuesta
             oDataStream = oResponse.GetResponseStream()
@@ -185,6 +187,9 @@ Public Class InvoxContact
             Return True
 
         Catch ex As Exception
+
+            ' Libera la respuesta y su conexión si falla la lectura
+            If oResponse IsNot Nothing Then oResponse.Close()
 
             Return Invox_TrataError(Me, "SMS_Enviar - Excepcion " & ex.Message)
 

@@ -57,6 +57,8 @@ Public Class InvoxSMS
             Return Invox_TrataError(Me, "SMS_Enviar - Error al cargar configuración " & sError)
         End If
 
+        Dim oResponse As System.Net.WebResponse = Nothing
+
         Try
 
             'Clase base de red para enviar solicitud HTTP.
@@ -74,7 +76,7 @@ Public Class InvoxSMS
             Dim byteArray As Byte() = System.Text.Encoding.UTF8.GetBytes(sPostData)
 
             ' Log del envío de datos
-            MiCom.Log("Datos para envío de SMS: " & sPostData.Replace("&password=" & Config_PasswordNumimtecSMS, "&password=****"), "TRAZA", "", "")
+            MiCom.Log("Datos para envío de SMS: " & sPostData.Replace("&password=" & System.Net.WebUtility.UrlEncode(Config_PasswordNumimtecSMS), "&password=****"), "TRAZA", "", "")
 
             oRequest.ContentType = "application/x-www-form-urlencoded"
             oRequest.ContentLength = byteArray.Length
@@ -90,7 +92,7 @@ Public Class InvoxSMS
             oDataStream.Close()
 
             ' Llama GetResponse y devuelve un WebResponse. Empleado para enviar una solicitud.
-            Dim oResponse As System.Net.WebResponse = oRequest.GetResponse()
+            oResponse = oRequest.GetResponse()
 
             'Obteniendo acceso al flujo de datos de la respuesta
             oDataStream = oResponse.GetResponseStream()
@@ -120,6 +122,9 @@ Public Class InvoxSMS
 
         Catch ex As Exception
 
+            ' Libera la respuesta y su conexión si falla la lectura
+            If oResponse IsNot Nothing Then oResponse.Close()
+
             Return Invox_TrataError(Me, "SMS_Enviar - Excepcion " & ex.Message)
 
         End Try
@@ -134,13 +139,13 @@ Public Class InvoxSMS
     Protected Overrides Function _PostData() As String
         Dim PostData As String = Nothing
 
-        'NOTA: Como el servidor lo hace en .NET, no es necesario html encode, como si sería necesario en .php
-        ' en ese caso, en lugar de la expresión de post que usamos, habría que encodear los parámetros
+        'NOTA: Los valores se codifican para el formulario (application/x-www-form-urlencoded), para que
+        ' un +, un & o un % del mensaje o del teléfono lleguen tal cual al servidor
 
 
         Try
-            PostData = "formato=XML&telefono=" & sms_Phone & "&mensaje=" & sms_Message & "&remitente=" & sms_From & _
-                "&usuario=" & Config_userNumimtecSMS & "&password=" & Config_PasswordNumimtecSMS
+            PostData = "formato=XML&telefono=" & System.Net.WebUtility.UrlEncode(sms_Phone) & "&mensaje=" & System.Net.WebUtility.UrlEncode(sms_Message) & "&remitente=" & System.Net.WebUtility.UrlEncode(sms_From) & _
+                "&usuario=" & System.Net.WebUtility.UrlEncode(Config_userNumimtecSMS) & "&password=" & System.Net.WebUtility.UrlEncode(Config_PasswordNumimtecSMS)
 
             If sms_SendDate <> "" Then PostData += "&fecha_envio=" & sms_SendDate
 
@@ -195,22 +200,16 @@ Public Class InvoxSMS
                 ' get attributes from the xml. Just go until you need the value elemnt. The value should be a response. Returns true if value exists.
                 xml.ReadToFollowing("data")
 
-                ' move to the first attribute
-                xml.MoveToFirstAttribute()
-
                 ' Output the status - this needs to be amended if issues occur using .ToLower
-                sTemp = xml.Value
+                sTemp = xml.GetAttribute("status")
 
                 sms_Response_Status = (sTemp.ToLower.Trim = "success")
 
-                xml.MoveToNextAttribute()
-                sms_Response_Reason = xml.Value
+                sms_Response_Reason = xml.GetAttribute("reason")
 
-                xml.MoveToNextAttribute()
-                sms_Response_Id = xml.Value
+                sms_Response_Id = xml.GetAttribute("id")
 
-                xml.MoveToNextAttribute()
-                sms_Response_Saldo = xml.Value
+                sms_Response_Saldo = xml.GetAttribute("saldo")
 
 
             End Using

@@ -32,11 +32,11 @@ Public Class InvoxTests
     End Function
 
     Private Shared Function SMS(ByVal aId As Integer, ByVal aMensaje As String) As InvoxSMS
-        Return New InvoxSMS(Com, aId.ToString, " 600111222 ", "CLINICA", aMensaje, New Date(2026, 12, 20, 9, 30, 0), "2", "15")
+        Return New InvoxSMS(Com, aId.ToString, " +34600111222 ", "CLINICA", aMensaje, New Date(2026, 12, 20, 9, 30, 0), "2", "15")
     End Function
 
     Private Shared Function Contacto(ByVal aId As Integer, ByVal aServicio As String, ByVal aAgente As String, ByVal aPrioridad As Integer) As InvoxContact
-        Return New InvoxContact(Com, aId.ToString, "600333444", aServicio, aAgente, "C-1", aPrioridad, New Date(2026, 12, 20, 9, 0, 0), New Date(2026, 12, 20, 14, 0, 0), Nothing, "", "")
+        Return New InvoxContact(Com, aId.ToString, "+34600333444", aServicio, aAgente, "C-1", aPrioridad, New Date(2026, 12, 20, 9, 0, 0), New Date(2026, 12, 20, 14, 0, 0), Nothing, "", "")
     End Function
 
     <Fact>
@@ -52,11 +52,12 @@ Public Class InvoxTests
     Public Sub SMS_Enviar_GuardaElEnvio()
         Configurar(902, UrlServicio)
 
-        Assert.True(SMS(902, "Cita confirmada en l'Hospitalet \ sala 3").SMS_Enviar())
+        Assert.True(SMS(902, "Cita en l'Hospitalet \ sala 3 & 4 + 100%").SMS_Enviar())
 
         Dim Fila = UltimoRegistro("PT_INVOX_SMS", 902)
-        Assert.Equal("600111222", Fila.Campo("SMSPHONE").ToString)
-        Assert.Equal("Cita confirmada en l'Hospitalet \ sala 3", Fila.Campo("SMSMESSAGE").ToString)
+        Assert.Equal("+34600111222", Fila.Campo("SMSPHONE").ToString)
+        Assert.Equal("Cita en l'Hospitalet \ sala 3 & 4 + 100%", Fila.Campo("SMSMESSAGE").ToString)
+        Assert.Equal("Mensaje de 40 caracteres para +34600111222", Fila.Campo("ERROR").ToString)
         Assert.Equal("2026-12-20T09:30", Fila.Campo("SMSSENDDATE").ToString)
         Assert.Equal(7, CInt(Fila.Campo("CONTRATO")))
         Assert.True(CBool(Fila.Campo("OK")))
@@ -69,7 +70,7 @@ Public Class InvoxTests
         Assert.True(Contacto(903, "12", "agente1", 15).Contact_Enviar())
 
         Dim Fila = UltimoRegistro("PT_INVOX_CONTACT", 903)
-        Assert.Equal("600333444", Fila.Campo("PHONE").ToString)
+        Assert.Equal("+34600333444", Fila.Campo("PHONE").ToString)
         Assert.Equal(10, CInt(Fila.Campo("CONTACTPRIORITY")))
         Assert.True(CBool(Fila.Campo("SCHEDULESAMEAGENT")))
         Assert.Equal(12, CInt(Fila.Campo("IDSERVICIOAUTOMARCACION")))

@@ -51,7 +51,7 @@ Public Module Servidor
         Contexto.Response.Close()
     End Sub
 
-    ' Pasarela de SMS: atributos en el orden en que los lee InvoxSMS (status, reason, id, saldo)
+    ' Pasarela de SMS: atributos en el orden documentado en InvoxSMS, con el saldo primero
     Private Function RespuestaSMS(ByVal Datos As Specialized.NameValueCollection) As String
         Dim Faltan As String = FaltanCampos(Datos, "telefono", "mensaje")
         Dim Id As String = String.Empty
@@ -59,16 +59,17 @@ Public Module Servidor
             Id = Threading.Interlocked.Increment(UltimoId).ToString
             Threading.Interlocked.Add(Saldo, -CInt(Math.Ceiling(Datos("mensaje").Length / 160)))
         End If
-        Dim Xml = <data status=<%= If(Faltan = "", "success", "error") %>
-                      reason=<%= If(Faltan = "", "Mensaje aceptado para " & Datos("telefono"), "Falta " & Faltan) %>
-                      id=<%= Id %> saldo=<%= Saldo %>/>
+        Dim Xml = <data saldo=<%= Saldo %> status=<%= If(Faltan = "", "success", "error") %>
+                      reason=<%= If(Faltan = "", "Mensaje de " & Datos("mensaje").Length & " caracteres para " & Datos("telefono"), "Falta " & Faltan) %>
+                      id=<%= Id %>/>
         Return "<?xml version=""1.0"" encoding=""utf-8""?>" & vbCrLf & Xml.ToString()
     End Function
 
-    ' Automarcador: solo atiende function=addListDetail
+    ' Automarcador: solo atiende function=addListDetail, con un teléfono de cifras y un + delante si acaso
     Private Function RespuestaContacto(ByVal Datos As Specialized.NameValueCollection) As String
         Dim Faltan As String = FaltanCampos(Datos, "ServiceID", "Phone")
         Dim sError As String = If(Datos("function") <> "addListDetail", "Función desconocida " & Datos("function"), If(Faltan = "", "", "Falta " & Faltan))
+        If sError = "" AndAlso Not Text.RegularExpressions.Regex.IsMatch(Datos("Phone"), "^\+?[0-9]+$") Then sError = "Teléfono no válido " & Datos("Phone")
         Return Text.Json.JsonSerializer.Serialize(New With {Key .status = (sError = ""), Key .error = sError})
     End Function
 
