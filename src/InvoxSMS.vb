@@ -190,8 +190,6 @@ Public Class InvoxSMS
     ''' <data saldo="1000" status="success" reason="999999999" />
     ''' </remarks>
     Protected Overrides Sub _TrataRespuestaServicio(ByVal xmlString As String)
-        Dim sTemp As String
-
         Try
 
             ' create an XmlReader instance from the xml string result
@@ -201,9 +199,7 @@ Public Class InvoxSMS
                 xml.ReadToFollowing("data")
 
                 ' Output the status - this needs to be amended if issues occur using .ToLower
-                sTemp = xml.GetAttribute("status")
-
-                sms_Response_Status = (sTemp.ToLower.Trim = "success")
+                sms_Response_Status = (xml.GetAttribute("status").ToLower.Trim = "success")
 
                 sms_Response_Reason = xml.GetAttribute("reason")
 
