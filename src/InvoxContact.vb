@@ -200,18 +200,18 @@ Public Class InvoxContact
     ''' <summary>
     ''' Maneja la respuesta del servicio para pasar a atributos los valores
     ''' </summary>
-    ''' <param name="xmlString"></param>
+    ''' <param name="jsonString"></param>
     ''' <remarks>
     ''' La respuesta es un objeto JSON con los campos status y error
     ''' </remarks>
-    Protected Overrides Sub _TrataRespuestaServicio(ByVal xmlString As String)
+    Protected Overrides Sub _TrataRespuestaServicio(ByVal jsonString As String)
 
         Try
 
-            Dim reader As Newtonsoft.Json.Linq.JObject = Newtonsoft.Json.Linq.JObject.Parse(xmlString)
-            If reader IsNot Nothing Then
-                Contact_Response_Status = CType(reader.SelectToken("status"), Boolean)
-                Contact_Response_Error = CType(reader.SelectToken("error"), String)
+            Dim json As Newtonsoft.Json.Linq.JObject = Newtonsoft.Json.Linq.JObject.Parse(jsonString)
+            If json IsNot Nothing Then
+                Contact_Response_Status = CType(json.SelectToken("status"), Boolean)
+                Contact_Response_Error = CType(json.SelectToken("error"), String)
             End If
 
 
